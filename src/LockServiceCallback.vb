@@ -94,7 +94,7 @@ Public Class LockServiceCallback
             ' and does not stop the new host.
             If _Host IsNot Nothing Then _Host.Close()
         Catch ex As Exception
-            If Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message, MsgBoxStyle.Critical, "Closing LockServiceCallback")
+            If System.Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message, MsgBoxStyle.Critical, "Closing LockServiceCallback")
         End Try
 
         Try
@@ -140,7 +140,7 @@ Public Class LockServiceCallback
         Catch ex As Exception
             ex_ = ex
             _IsConnected = False
-            If Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message, MsgBoxStyle.Critical, "Hosting LockServiceCallback")
+            If System.Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message, MsgBoxStyle.Critical, "Hosting LockServiceCallback")
         End Try
 
         Return _IsConnected

@@ -74,20 +74,21 @@ Public Class LockServiceCallbackTests
     <Fact>
     Public Sub DisconnectAndConnectAgainWithTheStoredParameters()
         Dim tcp As New NetTcpBinding() With {.TransferMode = TransferMode.Streamed}
+        Dim address As String = "net.tcp://localhost:18763/LockTests/"
         Dim provider As LockServiceCallback = Connected("TCP", "18763")
         ' Under Mono a host closed soon after it opened may wait out its timeout, so each host
         ' answers a call before it is closed.
-        Assert.True(Ping(tcp, "net.tcp://localhost:18763/LockTests/"))
+        Assert.True(Ping(tcp, address))
         provider.Disconnect()
         Assert.False(provider.IsConnected())
         Dim ex As Exception = Nothing
         Assert.True(provider.Connect(ex))
-        Assert.True(Ping(tcp, "net.tcp://localhost:18763/LockTests/"))
+        Assert.True(Ping(tcp, address))
         ' A second Connect closes the earlier host before it opens the port again.
         Dim earlier As ServiceHost = provider.Connection()
         Assert.True(provider.Connect(ex))
         Assert.Equal(CommunicationState.Closed, earlier.State)
-        Assert.True(Ping(tcp, "net.tcp://localhost:18763/LockTests/"))
+        Assert.True(Ping(tcp, address))
         provider.Disconnect()
         Assert.Null(ex)
     End Sub

@@ -54,7 +54,7 @@ Public Class LockServiceCallback
 
     Public Sub Disconnect() Implements IDataProvider.Disconnect
         If _IsConnected Then
-            ' Close throws on a faulted host, so it is not called then.
+            ' Close throws on a faulted host, so that one is aborted instead.
             If _Host IsNot Nothing AndAlso _Host.State <> CommunicationState.Faulted Then
                 Try
                     _Host.Close()
@@ -64,6 +64,9 @@ Public Class LockServiceCallback
                     ' The reference is cleared even when Close throws.
                     _Host = Nothing
                 End Try
+            ElseIf _Host IsNot Nothing Then
+                _Host.Abort()
+                _Host = Nothing
             End If
         End If
         _IsConnected = False
@@ -113,7 +116,8 @@ Public Class LockServiceCallback
                     _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("http://localhost" + IIf(String.IsNullOrEmpty(port_), "", ":" + port_).ToString() + "/" + service_ + "/"))
                     _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New BasicHttpBinding() With {.MessageEncoding = WSMessageEncoding.Text, .TextEncoding = System.Text.Encoding.UTF8, .MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
                 Case Else
-                    ' Unknown protocol returns False without setting ex_.
+                    ' Unknown protocol returns False without setting ex_; any earlier host is closed.
+                    _IsConnected = False
                     Return False
             End Select
 
@@ -128,8 +132,9 @@ Public Class LockServiceCallback
                     smb.HttpGetEnabled = False
                     smb.HttpsGetEnabled = False
                 Case [Interface].Lock.LockProtocol.HTTP
+                    ' HTTPS metadata needs an https base address, which this host has none of.
                     smb.HttpGetEnabled = True
-                    smb.HttpsGetEnabled = True
+                    smb.HttpsGetEnabled = False
             End Select
             _Host.Open()
             _IsConnected = True

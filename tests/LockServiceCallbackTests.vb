@@ -64,6 +64,8 @@ Public Class LockServiceCallbackTests
         Dim provider As LockServiceCallback = Connected("HTTP", "18762")
         Try
             Assert.Equal(LockProtocol.HTTP, provider.LockProtocol)
+            ' .NET's Open throws when HTTPS metadata is on with no https base address.
+            Assert.False(CType(provider.Connection(), ServiceHost).Description.Behaviors.Find(Of Description.ServiceMetadataBehavior)().HttpsGetEnabled)
             Assert.True(Ping(New BasicHttpBinding(), "http://localhost:18762/LockTests/"))
             Assert.Contains("ILockServiceCallback", New WebClient().DownloadString("http://localhost:18762/LockTests/?wsdl"))
         Finally

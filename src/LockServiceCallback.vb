@@ -99,6 +99,7 @@ Public Class LockServiceCallback
         Catch ex As Exception
             If System.Diagnostics.Debugger.IsAttached Then MsgBox(ex.Message, MsgBoxStyle.Critical, "Closing LockServiceCallback")
         End Try
+        _IsConnected = False
 
         Try
 
@@ -116,8 +117,7 @@ Public Class LockServiceCallback
                     _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("http://localhost" + IIf(String.IsNullOrEmpty(port_), "", ":" + port_).ToString() + "/" + service_ + "/"))
                     _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New BasicHttpBinding() With {.MessageEncoding = WSMessageEncoding.Text, .TextEncoding = System.Text.Encoding.UTF8, .MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
                 Case Else
-                    ' Unknown protocol returns False without setting ex_; any earlier host is closed.
-                    _IsConnected = False
+                    ' Unknown protocol returns False without setting ex_.
                     Return False
             End Select
 

@@ -108,13 +108,13 @@ Public Class LockServiceCallback
             Select Case protocol_.ToUpper()
                 Case "TCP"
                     Me.LockProtocol = [Interface].Lock.LockProtocol.TCP
-                    _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("net.tcp://localhost" + IIf(String.IsNullOrEmpty(port_), "", ":" + port_).ToString() + "/" + service_ + "/"))
+                    _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("net.tcp://localhost" + If(String.IsNullOrEmpty(port_), "", ":" + port_) + "/" + service_ + "/"))
                     Dim _Endpoint As ServiceEndpoint = _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New NetTcpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
                     ' Port "0" lets WCF pick a free port when the host opens.
                     If port_ = "0" Then _Endpoint.ListenUriMode = ListenUriMode.Unique
                 Case "HTTP"
                     Me.LockProtocol = [Interface].Lock.LockProtocol.HTTP
-                    _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("http://localhost" + IIf(String.IsNullOrEmpty(port_), "", ":" + port_).ToString() + "/" + service_ + "/"))
+                    _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("http://localhost" + If(String.IsNullOrEmpty(port_), "", ":" + port_) + "/" + service_ + "/"))
                     _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New BasicHttpBinding() With {.MessageEncoding = WSMessageEncoding.Text, .TextEncoding = System.Text.Encoding.UTF8, .MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
                 Case Else
                     ' Unknown protocol returns False without setting ex_.

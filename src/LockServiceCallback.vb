@@ -109,9 +109,9 @@ Public Class LockServiceCallback
                 Case "TCP"
                     Me.LockProtocol = [Interface].Lock.LockProtocol.TCP
                     _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("net.tcp://localhost" + If(String.IsNullOrEmpty(port_), "", ":" + port_) + "/" + service_ + "/"))
-                    Dim _Endpoint As ServiceEndpoint = _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New NetTcpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
+                    Dim endpoint As ServiceEndpoint = _Host.AddServiceEndpoint(GetType(ILockServiceCallback), New NetTcpBinding() With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue, .MaxBufferPoolSize = 512 * 1024, .TransferMode = TransferMode.Streamed}, "")
                     ' Port "0" lets WCF pick a free port when the host opens.
-                    If port_ = "0" Then _Endpoint.ListenUriMode = ListenUriMode.Unique
+                    If port_ = "0" Then endpoint.ListenUriMode = ListenUriMode.Unique
                 Case "HTTP"
                     Me.LockProtocol = [Interface].Lock.LockProtocol.HTTP
                     _Host = New ServiceHost(GetType(LockServiceCallback), New Uri("http://localhost" + If(String.IsNullOrEmpty(port_), "", ":" + port_) + "/" + service_ + "/"))

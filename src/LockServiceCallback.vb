@@ -151,22 +151,22 @@ Public Class LockServiceCallback
         Return _IsConnected
     End Function
 
-    Public Function Connect(ByRef ex_ As Exception) As Boolean Implements [Interface].DataProvider.IDataProvider.Connect
+    Public Function Connect(ByRef ex_ As Exception) As Boolean Implements IDataProvider.Connect
         Return Me.Connect(Me.ProviderParameters, ex_)
     End Function
 
     ''' <summary>
     ''' There are no transactions here, so these always report success.
     ''' </summary>
-    Public Function BeginTrans() As Boolean Implements [Interface].DataProvider.IDataProvider.BeginTrans
+    Public Function BeginTrans() As Boolean Implements IDataProvider.BeginTrans
         Return True
     End Function
 
-    Public Function Commit() As Boolean Implements [Interface].DataProvider.IDataProvider.Commit
+    Public Function Commit() As Boolean Implements IDataProvider.Commit
         Return True
     End Function
 
-    Public Function RollBack() As Boolean Implements [Interface].DataProvider.IDataProvider.RollBack
+    Public Function RollBack() As Boolean Implements IDataProvider.RollBack
         Return True
     End Function
 
@@ -174,14 +174,14 @@ Public Class LockServiceCallback
 
 #Region "ILockServiceCallback"
 
-    Public Sub NotifyLockChanged(ByVal entityName As String, ByVal idEntity As Integer, ByVal isLocked As Boolean) Implements [Interface].Lock.ILockServiceCallback.NotifyLockChanged
+    Public Sub NotifyLockChanged(ByVal entityName As String, ByVal idEntity As Integer, ByVal isLocked As Boolean) Implements ILockServiceCallback.NotifyLockChanged
         LockClient.NotifyLockChanged(entityName, idEntity, isLocked)
     End Sub
 
     ''' <summary>
     ''' Answering at all shows the callback endpoint is alive.
     ''' </summary>
-    Public Function Ping() As Boolean Implements [Interface].Lock.ILockServiceCallback.Ping
+    Public Function Ping() As Boolean Implements ILockServiceCallback.Ping
         Return True
     End Function
 
